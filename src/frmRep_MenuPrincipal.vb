@@ -263,6 +263,8 @@ Public Class frmRep_MenuPrincipal
         Cargar_Grid()
 
         davCdx.RowFilter = "aCan > 0"
+        ' Calcular_Totales, run by Cargar_Grid, leaves the day's total in decTotVta.
+        mdecVtaTot = decTotVta
 
         ' Groups payments by code for the "Pagos" subreport. aNet and aDls are 0.00 placeholders
         ' that the loop below fills in. The aAbr condition uses mEmp, so Load must set mEmp before
@@ -470,13 +472,7 @@ Public Class frmRep_MenuPrincipal
 
         mdec94 = -1 * mdec94
 
-        strSum = "SELECT COUNT(aCta) AS aCan FROM vwCta WHERE aStaEsEfe = " & PreparaStr("0")
-        cmdSum = New SqlCommand(strSum, cnnBDSum)
-        Try
-            mCtas = cmdSum.ExecuteScalar
-        Catch ex As Exception
-            mCtas = 0
-        End Try
+        Contar_Ctas()
 
         strSum = "SELECT SUM(aPer) AS aCan FROM vwCta WHERE aStaEsEfe = " & PreparaStr("0")
         cmdSum = New SqlCommand(strSum, cnnBDSum)
@@ -538,6 +534,22 @@ Public Class frmRep_MenuPrincipal
 
         modDataView = davCdx
         Generar_Reporte()
+
+    End Sub
+
+    ''' <summary>
+    ''' Counts the day's accounts into mCtas for Rep_27 and Rep_30. Expects cnnBDSum to be open
+    ''' already; the callers open it.
+    ''' </summary>
+    Private Sub Contar_Ctas()
+
+        strSum = "SELECT COUNT(aCta) AS aCan FROM vwCta WHERE aStaEsEfe = " & PreparaStr("0")
+        cmdSum = New SqlCommand(strSum, cnnBDSum)
+        Try
+            mCtas = cmdSum.ExecuteScalar
+        Catch ex As Exception
+            mCtas = 0
+        End Try
 
     End Sub
 
@@ -755,6 +767,9 @@ Public Class frmRep_MenuPrincipal
         Catch ex As Exception
             mdecCam = Nothing
         End Try
+
+        ' Rep_27 also reports the number of accounts.
+        Contar_Ctas()
 
         cnnBDSum.Close()
         cnnBDSum.Dispose()

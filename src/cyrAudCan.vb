@@ -1,0 +1,3 @@
+Public Class cyrAudCan
+    Inherits CrystalDecisions.CrystalReports.Engine.ReportClass
+End Class

@@ -1,0 +1,3 @@
+Public Class cyrAudDsc
+    Inherits CrystalDecisions.CrystalReports.Engine.ReportClass
+End Class

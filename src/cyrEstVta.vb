@@ -1,0 +1,3 @@
+Public Class cyrEstVta
+    Inherits CrystalDecisions.CrystalReports.Engine.ReportClass
+End Class

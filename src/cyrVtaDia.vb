@@ -1,0 +1,3 @@
+Public Class cyrVtaDia
+    Inherits CrystalDecisions.CrystalReports.Engine.ReportClass
+End Class

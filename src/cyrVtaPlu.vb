@@ -1,0 +1,3 @@
+Public Class cyrVtaPlu
+    Inherits CrystalDecisions.CrystalReports.Engine.ReportClass
+End Class
