@@ -4,8 +4,8 @@
 ''' </summary>
 Module modGlobales
 
-    Public modSvrSql As String = ""
-    Public modPswSql As String = ""
+    Public modSvrSql As String
+    Public modPswSql As String
     Public modstrBDPdv As String
     Public modstrcnnBDPdv As String
 

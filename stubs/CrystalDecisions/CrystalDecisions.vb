@@ -12,7 +12,7 @@ Imports PdfSharp.Pdf
 Namespace CrystalDecisions.Shared
 
     Public Enum ExportFormatType
-        PortableDocFormat = 5
+        PortableDocFormat
     End Enum
 
 End Namespace
