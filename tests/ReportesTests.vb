@@ -1,6 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
-
 ''' <summary>The SQL Server stand-in of stubs/, loaded with src/BDPdv.sql and one day of data.</summary>
 Public Class Servidor
     Implements IDisposable

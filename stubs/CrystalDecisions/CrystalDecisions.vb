@@ -3,11 +3,6 @@
 ' the members that RepPdv calls, and ExportToDisk writes a plain PDF through PDFsharp: the
 ' report's name, the printer, each parameter as "Name: value", then the rows of the data source
 ' and of each subreport under their column names.
-Imports System.Globalization
-Imports System.IO
-Imports PdfSharp.Drawing
-Imports PdfSharp.Fonts
-Imports PdfSharp.Pdf
 
 Namespace CrystalDecisions.Shared
 

@@ -2,12 +2,6 @@
 ' SqlClient sends (prelogin without encryption, login, SQL batches, attention) and runs each
 ' batch on one SQLite database, loaded at start from the SQL files given after the port.
 ' Usage: SqlServer <port> <file.sql> [<file.sql> ...]   (batches split on GO lines)
-Imports System.Globalization
-Imports System.Net
-Imports System.Net.Sockets
-Imports System.Text.RegularExpressions
-Imports System.Threading
-Imports Microsoft.Data.Sqlite
 
 Module Program
 
