@@ -267,13 +267,14 @@ Public Class frmRep_MenuPrincipal
         mdecVtaTot = decTotVta
 
         ' Groups payments by code for the "Pagos" subreport. aNet and aDls are 0.00 placeholders
-        ' that the loop below fills in. The aAbr condition uses mEmp, so Load must set mEmp before
+        ' that the loop below fills in, and aOrd an empty one for the tips line. The aAbr condition uses mEmp, so Load must set mEmp before
         ' Rep_27 runs.
         strPag = "SELECT TOP (100) PERCENT " & _
                   "vwPag.aPlu, " & _
                   "vwPag.aNomL, COUNT(vwPag.aPlu) AS aCan, " & _
                   "0.00 AS aNet, " & _
                   "0.00 AS aDls, " & _
+                  "'' AS aOrd, " & _
                   "SUM(vwPag.aImp) AS aImp, " & _
                   "SUM(vwCta.aCam) AS aCam, " & _
                   "SUM(vwPag.aTca) AS aTca, " & _

@@ -117,7 +117,7 @@ Public Class ReportesTests
                        "92101 Tarjeta 1 150.00 0.00 150 20 0 9999 921\s+" &
                        "94101 Cortesia 1 46.00 0.00 46 20 0 9999 941\s+" &
                        "94201 Descuento 1 30.00 0.00 30 40 0 9999 942\s+" &
-                       "Propinas 0 -40.00 0.00\s*$", texto)
+                       "Propinas 0 -40.00 0.00 0 0 0\s*$", texto)
     End Sub
 
     <Fact>
@@ -137,7 +137,7 @@ Public Class ReportesTests
             Assert.Contains("VtaTot: 0.00", texto)
             Assert.Contains("Ctas: 0", texto)
             ' 91102 with no exchange rate: no dollars.
-            Assert.Matches("91102 1 100.00 0.00 100 0 0 9999 911\s+Propinas 0 0.00 0.00\s*$", texto)
+            Assert.Matches("91102 1 100.00 0.00 100 0 0 9999 911\s+Propinas 0 0.00 0.00 0 0 0\s*$", texto)
 
             texto = Ejecutar(60, "30", "", "", dia.Instancia).Pdf
             For Each parametro In {"Cuentas: 0", "PromCta: 0.00", "PromPer: 0.00", "Porc: 0.00", "PorHom: 0.00", "PorMuj: 0.00"}
