@@ -267,8 +267,8 @@ Public Class frmRep_MenuPrincipal
         mdecVtaTot = decTotVta
 
         ' Groups payments by code for the "Pagos" subreport. aNet and aDls are 0.00 placeholders
-        ' that the loop below fills in, and aOrd an empty one for the tips line. The aAbr condition uses mEmp, so Load must set mEmp before
-        ' Rep_27 runs.
+        ' that the loop below fills in, and aOrd an empty one for the tips line. The aAbr
+        ' condition uses mEmp, so Load must set mEmp before Rep_27 runs.
         strPag = "SELECT TOP (100) PERCENT " & _
                   "vwPag.aPlu, " & _
                   "vwPag.aNomL, COUNT(vwPag.aPlu) AS aCan, " & _
