@@ -81,7 +81,7 @@ Public Class frmRep_MenuPrincipal
 
     Dim datTabla As New DataTable
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub frmRep_MenuPrincipal_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
 
         strPF = Environment.GetEnvironmentVariable("processor_architecture")
 
