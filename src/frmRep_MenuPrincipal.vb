@@ -190,7 +190,7 @@ Public Class frmRep_MenuPrincipal
                     "AND (NOT (PdvCdx.PdvCdx_Fwd = 'f')) " & _
                     "GROUP BY SUBSTRING(PdvCdx.PdvCdx_Plu, 1, 5) "
 
-        Exhibe_Ctas()
+        Leer_Cdx()
         ' Cargar_Grid must run before the RowFilter below. Its loop counts rows through davCdx but
         ' reads them from the table by index, and that covers every row only while the view has no
         ' filter.
@@ -212,7 +212,7 @@ Public Class frmRep_MenuPrincipal
 
         strCdx = "SELECT * FROM vwPag WHERE SUBSTRING(aPlu,1,2) = " & PreparaStr("94") & "ORDER BY aHor"
 
-        Exhibe_Ctas()
+        Leer_Cdx()
 
         modDataView = davCdx
 
@@ -226,15 +226,15 @@ Public Class frmRep_MenuPrincipal
         ' replaced by 10 before that.
         modRep = 22
         strCdx = "SELECT * FROM vwMca  ORDER BY aCve"
-        Exhibe_Ctas()
-        ' Exhibe_Ctas builds a new DataSet and view on each call, so the view kept here survives
+        Leer_Cdx()
+        ' Leer_Cdx builds a new DataSet and view on each call, so the view kept here survives
         ' the second query.
         modDataViewCan = davCdx
         modRep = 10
 
         strCdx = "SELECT * FROM vwCdx WHERE aVod = " & PreparaStr("V") & " AND aMod = " & PreparaStr("0") & " AND NOT SUBSTRING(aPlu, 1, 3) = " & PreparaStr("889") & " ORDER BY aCve"
 
-        Exhibe_Ctas()
+        Leer_Cdx()
 
         modDataView = davCdx
 
@@ -259,7 +259,7 @@ Public Class frmRep_MenuPrincipal
                    "GROUP BY SUBSTRING(PdvCdx.PdvCdx_Plu, 1, 1) " & _
                    "ORDER BY aCve"
 
-        Exhibe_Ctas()
+        Leer_Cdx()
         Cargar_Grid()
 
         davCdx.RowFilter = "aCan > 0"
@@ -430,7 +430,7 @@ Public Class frmRep_MenuPrincipal
                    "GROUP BY SUBSTRING(PdvCdx.PdvCdx_Plu, 1, 1) " & _
                    "ORDER BY aCve"
 
-        Exhibe_Ctas()
+        Leer_Cdx()
         Cargar_Grid()
 
         ' Cargar_Grid has already closed cnnBDSum. Opening a SqlConnection that is already open
@@ -867,7 +867,7 @@ Public Class frmRep_MenuPrincipal
     ''' Runs strCdx into a new DataSet and points davCdx at the default view of tabCdx. Errors are
     ''' swallowed, and davCdx is then left as it was.
     ''' </summary>
-    Private Sub Exhibe_Ctas()
+    Private Sub Leer_Cdx()
 
         Try
 
