@@ -581,7 +581,7 @@ Public Class frmRep_MenuPrincipal
             End If
 
         Catch ex As Exception
-            MessageBox.Show(ex.Message.ToString)
+            MessageBox.Show(ex.Message)
 
         Finally
 
@@ -882,7 +882,6 @@ Public Class frmRep_MenuPrincipal
 
             If Not dasCdx Is Nothing Then
 
-                davCdx = New DataView
                 davCdx = dasCdx.Tables("tabCdx").DefaultView
 
             End If
@@ -1101,7 +1100,7 @@ Public Class frmRep_MenuPrincipal
                     Try
                         mintBtn = darPdv.GetInt32(17)
                     Catch ex As Exception
-                        mintBtn = "0"
+                        mintBtn = 0
                     End Try
                     Try
                         mVecSup = darPdv.GetString(18)
@@ -1206,7 +1205,7 @@ Public Class frmRep_MenuPrincipal
 
         Catch ex As Exception
 
-            MessageBox.Show(ex.Message.ToString)
+            MessageBox.Show(ex.Message)
 
         Finally
 
